@@ -1,0 +1,348 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Module Module1
+    Public Sub Main()
+        Try
+
+            ' The command line carries the arguments joined by "!", with "~" standing for a space.
+            ' Element 0 is the connection string and element 1 is the invoice id. Without a "!",
+            ' reading element 1 throws and the outer handler shows the message.
+            Dim aa As String = Command.ToString
+            Dim str() As String = Split(aa.Replace("~", " "), "!")
+
+            Dim invoiceList As List(Of EInvoiceRoot) = New List(Of EInvoiceRoot)
+            Dim eInvoice As EInvoiceRoot = New EInvoiceRoot()
+            Dim tranDetails As TranDtls = New TranDtls()
+            Dim docDetails As DocDtls = New DocDtls()
+            Dim sellerDetails As SellerDtls = New SellerDtls()
+            Dim buyerDetails As BuyerDtls = New BuyerDtls()
+            Dim valDetails As ValDtls = New ValDtls()
+            Dim itemEntry As ItemList = New ItemList()
+            invoiceList.Add(New EInvoiceRoot())
+            Dim sqlConn As SqlConnection = New SqlConnection(str(0))
+            sqlConn.Open()
+            Dim sqlco As SqlCommand = New SqlCommand("Select *  from TBLSALES  where  INVID = @invid", sqlConn)
+            sqlco.Parameters.AddWithValue("@invid", str(1))
+            Dim myreader As SqlDataReader = sqlco.ExecuteReader
+            ' Each matching sales row overwrites the header fields of invoiceList(0) but appends
+            ' its lines again. If no row matches, a document with default values is still written.
+            While myreader.Read
+
+                invoiceList(0).TranDtls.TaxSch = "GST"
+                invoiceList(0).TranDtls.SupTyp = "B2B"
+                invoiceList(0).TranDtls.IgstOnIntra = "N"
+                invoiceList(0).DocDtls.Typ = "INV"
+                invoiceList(0).DocDtls.No = myreader.Item("INVNO")
+                ' In a custom format, "/" is the culture's date separator. Where that separator is
+                ' "-", this turns "05-04-2023" into "05/04/2023".
+                invoiceList(0).DocDtls.Dt = Replace(CDate(myreader.Item("INVDATE")).ToString("dd/MM/yyyy"), "-", "/")
+                invoiceList(0).BuyerDtls.Gstin = myreader.Item("PARTYGSTIN")
+                invoiceList(0).BuyerDtls.LglNm = myreader.Item("Party")
+
+                ' This needs its own connection because myreader is still open on sqlConn, and a
+                ' connection holds only one open reader here.
+                Dim companyConn As SqlConnection = New SqlConnection(str(0))
+                companyConn.Open()
+                Dim sqlco1 As SqlCommand = New SqlCommand("Select *  from tblcompanyMaster ", companyConn)
+                Dim myreader1 As SqlDataReader = sqlco1.ExecuteReader
+                ' Every company row overwrites the seller fields, so the last row read wins.
+                While myreader1.Read
+
+                    invoiceList(0).SellerDtls.Gstin = myreader1.Item("kgst")
+                    invoiceList(0).SellerDtls.LglNm = myreader1.Item("CompanyName")
+                    ' Line breaks become commas so the address stays on one line: "12 Main
+                    ' St\r\nTown" gives "12 Main St,Town".
+                    invoiceList(0).SellerDtls.Addr1 = myreader1.Item("Address").ToString.Replace(Environment.NewLine, ",").Replace(vbCrLf, ",")
+                    invoiceList(0).SellerDtls.Loc = myreader1.Item("City")
+                    ' Val reads leading digits and skips spaces, so "682 001" gives 682001. Text
+                    ' with no leading digits gives 0.
+                    invoiceList(0).SellerDtls.Pin = Val(myreader1.Item("PostalCode"))
+                    ' StateOrProvince must contain " - "; the text after the first one is kept, so
+                    ' "Kerala - 32" gives "32". Without the separator, indexing (1) throws.
+                    invoiceList(0).SellerDtls.Stcd = Split(myreader1.Item("StateOrProvince"), " - ")(1)
+                    ' A blank phone or email leaves the property Nothing, which serializes as
+                    ' null.
+                    If Trim(myreader1.Item("PhoneNumber")) <> "" Then
+                        invoiceList(0).SellerDtls.Ph = myreader1.Item("PhoneNumber")
+                    End If
+                    If Trim(myreader1.Item("Email_Id")) <> "" Then
+                        invoiceList(0).SellerDtls.Em = myreader1.Item("Email_Id")
+                    End If
+                End While
+                companyConn.Close()
+
+                invoiceList(0).BuyerDtls.Pos = myreader.Item("stateid")
+                'ADDING PARTY DETAILS 
+                Dim ledgerConn As SqlConnection = New SqlConnection(str(0))
+                ledgerConn.Open()
+                Dim sqlco2 As SqlCommand = New SqlCommand("Select *  from tblLedger  where  Lid = @lid", ledgerConn)
+                sqlco2.Parameters.AddWithValue("@lid", myreader.Item("LedgerId"))
+                Dim myreader2 As SqlDataReader = sqlco2.ExecuteReader
+                While myreader2.Read
+                    invoiceList(0).BuyerDtls.Addr1 = Replace(Replace(myreader2.Item("address"), Environment.NewLine, ","), vbCrLf, ",")
+                    invoiceList(0).BuyerDtls.Loc = myreader2.Item("Area")
+                    invoiceList(0).BuyerDtls.Pin = myreader2.Item("Pincode")
+                    Dim SqlConnection2 As SqlConnection = New SqlConnection(str(0))
+                    invoiceList(0).BuyerDtls.Stcd = myreader2.Item("stateid")
+                    invoiceList(0).BuyerDtls.Ph = myreader2.Item("MobileNo")
+                    invoiceList(0).BuyerDtls.Em = myreader2.Item("emailaddress")
+                End While
+                ledgerConn.Close()
+
+                ' Val returns a Double, but these properties are Integer, so amounts are rounded
+                ' half to even. For example, 1234.5 becomes 1234 and 1235.5 becomes 1236.
+                invoiceList(0).ValDtls.AssVal = Val(myreader("GrossAmt"))
+                invoiceList(0).ValDtls.IgstVal = Val(myreader("IGSTTotal"))
+                invoiceList(0).ValDtls.CgstVal = Val(myreader("CGSTTotal"))
+                invoiceList(0).ValDtls.SgstVal = Val(myreader("CGSTTotal"))
+                invoiceList(0).ValDtls.CesVal = Val(myreader("Cessontax"))
+                invoiceList(0).ValDtls.StCesVal = Val(myreader("Floodcesstot"))
+                invoiceList(0).ValDtls.Discount = Val(myreader("ItemDiscountTotal"))
+                invoiceList(0).ValDtls.OthChrg = 0
+                invoiceList(0).ValDtls.RndOffAmt = Val(myreader("roundoff"))
+                invoiceList(0).ValDtls.TotInvVal = Val(myreader("Billamt"))
+
+                'InvoiceItems
+                Dim SqlConnection1 As SqlConnection = New SqlConnection(str(0))
+                SqlConnection1.Open()
+                ' This uses a separate connection because myreader stays open on sqlConn. Rows
+                ' come in slno order, which becomes the order of the JSON item list.
+                Dim sqlco1x As SqlCommand = New SqlCommand("Select *  from tblsalesitem , tblitemmaster   where tblitemmaster.Itemid = tblsalesitem.Itemid  and   invid = @invid order by slno ", SqlConnection1)
+                sqlco1x.Parameters.AddWithValue("@invid", myreader.Item("Invid"))
+                Dim myreader1x As SqlDataReader = sqlco1x.ExecuteReader
+                While myreader1x.Read
+                    If myreader1x.Item("ItemName") <> "" Then
+                        itemEntry.SlNo = myreader1x.Item("Slno")
+                        itemEntry.PrdDesc = myreader1x.Item("ItemName")
+                        itemEntry.IsServc = "N"
+                        ' This is a third connection, since myreader1x is still open on
+                        ' SqlConnection1.
+                        Dim SqlConnection0 As SqlConnection = New SqlConnection(str(0))
+                        SqlConnection0.Open()
+                        Dim sqlco0 As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where    hsnid = @hsnid", SqlConnection0)
+                        sqlco0.Parameters.AddWithValue("@hsnid", myreader1x.Item("hsnid"))
+                        Dim myreader0 As SqlDataReader = sqlco0.ExecuteReader
+                        ' If no HSN row matches, HsnCd stays Nothing. If several match, the last
+                        ' one wins.
+                        While myreader0.Read
+                            itemEntry.HsnCd = myreader0.Item("hsncode")
+                        End While
+                        SqlConnection0.Close()
+                        itemEntry.Qty = Val(myreader1x.Item("QTY"))
+                        ' The part before the first "-" is kept, so "NOS-Numbers" gives "NOS".
+                        If myreader1x.Item("unit").ToString.Contains("-") Then
+                            itemEntry.Unit = Mid(myreader1x.Item("unit"), 1, InStr(myreader1x.Item("unit"), "-") - 1)
+                        Else
+                            itemEntry.Unit = myreader1x.Item("unit")
+                        End If
+
+                        itemEntry.UnitPrice = Val(myreader1x.Item("rate"))
+                        ' For rate-inclusive lines, the total is rebuilt as taxable plus discount,
+                        ' so 900 + 100 gives 1000.
+                        If Val(myreader1x.Item("Rateinclusive")) = 1 Then
+                            itemEntry.TotAmt = Val(myreader1x.Item("ItaxableAmount")) + Val(myreader1x.Item("IrateDiscount"))
+                        Else
+                            itemEntry.TotAmt = Val(myreader1x.Item("Amount"))
+                        End If
+                        itemEntry.Discount = Val(myreader1x.Item("IrateDiscount"))
+                        itemEntry.PreTaxVal = 0
+                        itemEntry.AssAmt = Val(myreader1x.Item("ItaxableAmount"))
+                        itemEntry.GstRt = Val(myreader1x.Item("Taxper"))
+                        itemEntry.IgstAmt = Val(myreader1x.Item("IGSTTAXAMT"))
+                        itemEntry.CgstAmt = Val(myreader1x.Item("CGSTTAXAMT"))
+                        itemEntry.SgstAmt = Val(myreader1x.Item("SGSTTAXAMT"))
+
+
+                        itemEntry.CesRt = Val(myreader1x.Item("IcessPer"))
+                        itemEntry.CesAmt = Val(myreader1x.Item("Icessontax"))
+                        itemEntry.CesNonAdvlAmt = 0
+                        itemEntry.StateCesRt = Val(myreader1x.Item("IfloodcessPer"))
+                        itemEntry.StateCesAmt = Val(myreader1x.Item("IfloodcessAmt"))
+                        itemEntry.StateCesNonAdvlAmt = 0
+                        itemEntry.OthChrg = 0
+                        itemEntry.TotItemVal = Val(myreader1x.Item("InetAmount"))
+                        ' A new ItemList is created after each Add. Reusing one instance would
+                        ' make every entry point to the last line's values.
+                        invoiceList(0).ItemList.Add(itemEntry)
+                        itemEntry = New ItemList
+                    End If
+                End While
+                SqlConnection1.Close()
+            End While
+            sqlConn.Close()
+
+            ' Only the first root is serialized, then wrapped in brackets to form a one-element
+            ' JSON array.
+            Dim Data As String = Newtonsoft.Json.JsonConvert.SerializeObject(invoiceList(0))
+            If Data <> "" Then
+                Data = "[" & Data & "]"
+                Dim fileOp As ClsFileOperation = New ClsFileOperation()
+                Try
+                    ' A failure here is ignored; the write below then fails and FileOperation
+                    ' reports it.
+                    If Not Directory.Exists("C:\RALNEZOData\EInvoice") Then
+                        Directory.CreateDirectory("C:\RALNEZOData\EInvoice")
+                    End If
+                Catch ex As Exception
+
+                End Try
+                ' Separators are stripped from the current date and time, so "05/04/2023 14:30:15"
+                ' gives "EInvoice05042023143015.json". Two runs in the same second overwrite the
+                ' same file.
+                fileOp.FileOperation("C:\RALNEZOData\EInvoice\EInvoice" & Now.ToString.Replace("/", "").Replace("\", "").Replace(":", "").Replace("-", "").Replace(" ", "") & ".json", False, Data, False)
+                ' Passing a folder to Process.Start opens it in the Windows shell.
+                Process.Start("C:\RALNEZOData\EInvoice")
+            Else
+                MsgBox("JSON creation failed", MsgBoxStyle.Information)
+            End If
+        Catch ex As Exception
+            ' Any failure ends the run here with only its message shown, and no file is written.
+            MessageBox.Show(ex.Message)
+        End Try
+    End Sub
+
+    Public Class TranDtls
+        Public Property TaxSch As String
+        Public Property SupTyp As String
+        Public Property IgstOnIntra As String
+        ''' <summary>
+        ''' Object-typed properties that are never assigned serialize as null.
+        ''' </summary>
+        Public Property RegRev As Object
+        Public Property EcmGstin As Object
+    End Class
+
+    Public Class DocDtls
+        Public Property Typ As String
+        Public Property No As String
+        Public Property Dt As String
+    End Class
+
+    Public Class SellerDtls
+        Public Property Gstin As String
+        Public Property LglNm As String
+        Public Property TrdNm As Object
+        Public Property Addr1 As String
+        Public Property Addr2 As Object
+        Public Property Loc As String
+        Public Property Pin As Integer
+        Public Property Stcd As String
+        Public Property Ph As Object
+        Public Property Em As Object
+    End Class
+
+    Public Class BuyerDtls
+        Public Property Gstin As String
+        Public Property LglNm As String
+        Public Property TrdNm As Object
+        Public Property Pos As String
+        Public Property Addr1 As String
+        Public Property Addr2 As Object
+        Public Property Loc As String
+        Public Property Pin As Long
+        Public Property Stcd As String
+        Public Property Ph As Object
+        Public Property Em As Object
+    End Class
+    Public Class ValDtls
+        ''' <summary>
+        ''' Integer amounts drop the fraction of every rupee value placed here.
+        ''' </summary>
+        Public Property AssVal As Integer
+        Public Property IgstVal As Integer
+        Public Property CgstVal As Integer
+        Public Property SgstVal As Integer
+        Public Property CesVal As Integer
+        Public Property StCesVal As Integer
+        Public Property Discount As Integer
+        Public Property OthChrg As Integer
+        Public Property RndOffAmt As Integer
+        Public Property TotInvVal As Integer
+    End Class
+
+    Public Class ItemList
+        Public Property SlNo As String
+        Public Property PrdDesc As String
+        Public Property IsServc As String
+        Public Property HsnCd As String
+        Public Property Qty As Integer
+        Public Property Unit As String
+        Public Property UnitPrice As Integer
+        Public Property TotAmt As Integer
+        Public Property Discount As Integer
+        Public Property PreTaxVal As Integer
+        Public Property AssAmt As Integer
+        Public Property GstRt As Integer
+        Public Property IgstAmt As Integer
+        Public Property CgstAmt As Integer
+        Public Property SgstAmt As Integer
+        Public Property CesRt As Integer
+        Public Property CesAmt As Integer
+        Public Property CesNonAdvlAmt As Integer
+        Public Property StateCesRt As Integer
+        Public Property StateCesAmt As Integer
+        Public Property StateCesNonAdvlAmt As Integer
+        Public Property OthChrg As Integer
+        Public Property TotItemVal As Integer
+    End Class
+    ''' <summary>
+    ''' The child objects are created up front so Main can set nested fields directly. Version is
+    ''' never assigned and serializes as null.
+    ''' </summary>
+    Public Class EInvoiceRoot
+        Public Property Version As String
+        Public Property TranDtls As TranDtls = New TranDtls()
+        Public Property DocDtls As DocDtls = New DocDtls()
+        Public Property SellerDtls As SellerDtls = New SellerDtls()
+        Public Property BuyerDtls As BuyerDtls = New BuyerDtls()
+        Public Property ValDtls As ValDtls = New ValDtls()
+        Public Property ItemList As New List(Of ItemList)
+    End Class
+
+    Public Class ClsFileOperation
+
+        ''' <summary>
+        ''' This reads the file when blnIsRead is True and writes it otherwise, appending only when
+        ''' AppendFile is True. Errors are shown in a message box, and "" is returned for every
+        ''' write and every failure.
+        ''' </summary>
+        Public Function FileOperation(ByVal filename As String, ByVal blnIsRead As Boolean, Optional ByVal WriteString As String = "", Optional ByVal AppendFile As Boolean = False) As String
+            Dim returnString As String = ""
+            Try
+
+                If blnIsRead = True Then
+                    If My.Computer.FileSystem.FileExists(filename) Then
+                        Dim sr As New StreamReader(filename)
+                        returnString = sr.ReadToEnd
+                        sr.Close()
+                        sr.Dispose()
+                    Else
+                        MsgBox("File Not Exist")
+                    End If
+
+                Else
+                    If AppendFile = True Then
+                        Dim sw As New StreamWriter(filename, True)
+                        sw.Write(WriteString)
+                        sw.Close()
+                        sw.Dispose()
+                    Else
+                        Dim sw As New StreamWriter(filename, False)
+                        sw.Write(WriteString)
+                        sw.Close()
+                        sw.Dispose()
+                    End If
+
+                End If
+            Catch exStr As Exception
+                MsgBox(exStr.Message)
+            End Try
+
+            Return returnString
+
+        End Function
+
+    End Class
+
+
+End Module
