@@ -52,7 +52,7 @@ Module Module1
                     invoiceList(0).SellerDtls.LglNm = myreader1.Item("CompanyName")
                     ' Line breaks become commas so the address stays on one line: "12 Main
                     ' St\r\nTown" gives "12 Main St,Town".
-                    invoiceList(0).SellerDtls.Addr1 = myreader1.Item("Address").ToString.Replace(Environment.NewLine, ",").Replace(vbCrLf, ",")
+                    invoiceList(0).SellerDtls.Addr1 = myreader1.Item("Address").ToString.Replace(vbCrLf, ",").Replace(Environment.NewLine, ",")
                     invoiceList(0).SellerDtls.Loc = myreader1.Item("City")
                     ' Val reads leading digits and skips spaces, so "682 001" gives 682001. Text
                     ' with no leading digits gives 0.
@@ -79,7 +79,7 @@ Module Module1
                 sqlco2.Parameters.AddWithValue("@lid", myreader.Item("LedgerId"))
                 Dim myreader2 As SqlDataReader = sqlco2.ExecuteReader
                 While myreader2.Read
-                    invoiceList(0).BuyerDtls.Addr1 = Replace(Replace(myreader2.Item("address"), Environment.NewLine, ","), vbCrLf, ",")
+                    invoiceList(0).BuyerDtls.Addr1 = Replace(Replace(myreader2.Item("address"), vbCrLf, ","), Environment.NewLine, ",")
                     invoiceList(0).BuyerDtls.Loc = myreader2.Item("Area")
                     invoiceList(0).BuyerDtls.Pin = myreader2.Item("Pincode")
                     Dim SqlConnection2 As SqlConnection = New SqlConnection(str(0))
