@@ -1,0 +1,7 @@
+-- The tables and columns that the e-invoice export reads.
+CREATE TABLE TBLSALES (INVID INT PRIMARY KEY, INVNO VARCHAR(20), INVDATE DATETIME, PARTYGSTIN VARCHAR(15), Party VARCHAR(100), stateid VARCHAR(2), LedgerId INT, GrossAmt DECIMAL(18,2), IGSTTotal DECIMAL(18,2), CGSTTotal DECIMAL(18,2), Cessontax DECIMAL(18,2), Floodcesstot DECIMAL(18,2), ItemDiscountTotal DECIMAL(18,2), roundoff DECIMAL(18,2), Billamt DECIMAL(18,2));
+CREATE TABLE tblcompanyMaster (kgst VARCHAR(15), CompanyName VARCHAR(100), Address VARCHAR(200), City VARCHAR(50), PostalCode VARCHAR(10), StateOrProvince VARCHAR(50), PhoneNumber VARCHAR(20), Email_Id VARCHAR(100));
+CREATE TABLE tblLedger (Lid INT PRIMARY KEY, address VARCHAR(200), Area VARCHAR(50), Pincode VARCHAR(10), stateid VARCHAR(2), MobileNo VARCHAR(20), emailaddress VARCHAR(100));
+CREATE TABLE tblsalesitem (Invid INT, Slno INT, Itemid INT, QTY DECIMAL(18,3), unit VARCHAR(20), rate DECIMAL(18,2), Rateinclusive INT, ItaxableAmount DECIMAL(18,2), IrateDiscount DECIMAL(18,2), Amount DECIMAL(18,2), Taxper DECIMAL(5,2), IGSTTAXAMT DECIMAL(18,2), CGSTTAXAMT DECIMAL(18,2), SGSTTAXAMT DECIMAL(18,2), IcessPer DECIMAL(5,2), Icessontax DECIMAL(18,2), IfloodcessPer DECIMAL(5,2), IfloodcessAmt DECIMAL(18,2), InetAmount DECIMAL(18,2));
+CREATE TABLE tblitemmaster (Itemid INT PRIMARY KEY, ItemName VARCHAR(100), hsnid INT);
+CREATE TABLE tblhsncode (hsnid INT PRIMARY KEY, hsncode VARCHAR(10));
