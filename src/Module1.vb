@@ -89,8 +89,8 @@ Module Module1
                 End While
                 ledgerConn.Close()
 
-                ' Val returns a Double, but these properties are Integer, so amounts are rounded
-                ' half to even. For example, 1234.5 becomes 1234 and 1235.5 becomes 1236.
+                ' Val returns a Double, which these Decimal properties keep with its fraction, so
+                ' 1234.5 stays 1234.5.
                 invoiceList(0).ValDtls.AssVal = Val(myreader("GrossAmt"))
                 invoiceList(0).ValDtls.IgstVal = Val(myreader("IGSTTotal"))
                 invoiceList(0).ValDtls.CgstVal = Val(myreader("CGSTTotal"))
@@ -246,18 +246,18 @@ Module Module1
     End Class
     Public Class ValDtls
         ''' <summary>
-        ''' Integer amounts drop the fraction of every rupee value placed here.
+        ''' Decimal amounts keep the paise of every rupee value placed here.
         ''' </summary>
-        Public Property AssVal As Integer
-        Public Property IgstVal As Integer
-        Public Property CgstVal As Integer
-        Public Property SgstVal As Integer
-        Public Property CesVal As Integer
-        Public Property StCesVal As Integer
-        Public Property Discount As Integer
-        Public Property OthChrg As Integer
-        Public Property RndOffAmt As Integer
-        Public Property TotInvVal As Integer
+        Public Property AssVal As Decimal
+        Public Property IgstVal As Decimal
+        Public Property CgstVal As Decimal
+        Public Property SgstVal As Decimal
+        Public Property CesVal As Decimal
+        Public Property StCesVal As Decimal
+        Public Property Discount As Decimal
+        Public Property OthChrg As Decimal
+        Public Property RndOffAmt As Decimal
+        Public Property TotInvVal As Decimal
     End Class
 
     Public Class ItemList
@@ -265,25 +265,25 @@ Module Module1
         Public Property PrdDesc As String
         Public Property IsServc As String
         Public Property HsnCd As String
-        Public Property Qty As Integer
+        Public Property Qty As Decimal
         Public Property Unit As String
-        Public Property UnitPrice As Integer
-        Public Property TotAmt As Integer
-        Public Property Discount As Integer
-        Public Property PreTaxVal As Integer
-        Public Property AssAmt As Integer
-        Public Property GstRt As Integer
-        Public Property IgstAmt As Integer
-        Public Property CgstAmt As Integer
-        Public Property SgstAmt As Integer
-        Public Property CesRt As Integer
-        Public Property CesAmt As Integer
-        Public Property CesNonAdvlAmt As Integer
-        Public Property StateCesRt As Integer
-        Public Property StateCesAmt As Integer
-        Public Property StateCesNonAdvlAmt As Integer
-        Public Property OthChrg As Integer
-        Public Property TotItemVal As Integer
+        Public Property UnitPrice As Decimal
+        Public Property TotAmt As Decimal
+        Public Property Discount As Decimal
+        Public Property PreTaxVal As Decimal
+        Public Property AssAmt As Decimal
+        Public Property GstRt As Decimal
+        Public Property IgstAmt As Decimal
+        Public Property CgstAmt As Decimal
+        Public Property SgstAmt As Decimal
+        Public Property CesRt As Decimal
+        Public Property CesAmt As Decimal
+        Public Property CesNonAdvlAmt As Decimal
+        Public Property StateCesRt As Decimal
+        Public Property StateCesAmt As Decimal
+        Public Property StateCesNonAdvlAmt As Decimal
+        Public Property OthChrg As Decimal
+        Public Property TotItemVal As Decimal
     End Class
     ''' <summary>
     ''' The child objects are created up front so Main can set nested fields directly. Version is

@@ -18,13 +18,14 @@ Public Class ExportTests
         Assert.Equal("4 Park Rd,Ernakulam", CStr(buyer("Addr1")))
         Assert.Equal(682016, CInt(buyer("Pin")))
         Assert.Equal("9876543210", CStr(buyer("Ph")))
-        Assert.Equal(1234, CInt(doc("ValDtls")("AssVal")))
-        Assert.Equal(111, CInt(doc("ValDtls")("CgstVal")))
+        Assert.Equal(1234.5D, CDec(doc("ValDtls")("AssVal")))
+        Assert.Equal(111.1D, CDec(doc("ValDtls")("CgstVal")))
         Dim items = doc("ItemList")
         Assert.Equal({"Rice", "Tea"}, items.Select(Function(item) CStr(item("PrdDesc"))))
         Assert.Equal("NOS", CStr(items(0)("Unit")))
         Assert.Equal(1000, CInt(items(0)("TotAmt")))
         Assert.Equal(300, CInt(items(1)("TotAmt")))
+        Assert.Equal(7.5D, CDec(items(1)("CgstAmt")))
         Assert.Equal("0902", CStr(items(1)("HsnCd")))
     End Sub
 
