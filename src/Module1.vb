@@ -255,7 +255,7 @@ Module Module1
         Public Property CesVal As Decimal
         Public Property StCesVal As Decimal
         Public Property Discount As Decimal
-        Public Property OthChrg As Decimal
+        Public Property OthChrg As Integer
         Public Property RndOffAmt As Decimal
         Public Property TotInvVal As Decimal
     End Class
@@ -270,7 +270,7 @@ Module Module1
         Public Property UnitPrice As Decimal
         Public Property TotAmt As Decimal
         Public Property Discount As Decimal
-        Public Property PreTaxVal As Decimal
+        Public Property PreTaxVal As Integer
         Public Property AssAmt As Decimal
         Public Property GstRt As Decimal
         Public Property IgstAmt As Decimal
@@ -278,11 +278,11 @@ Module Module1
         Public Property SgstAmt As Decimal
         Public Property CesRt As Decimal
         Public Property CesAmt As Decimal
-        Public Property CesNonAdvlAmt As Decimal
+        Public Property CesNonAdvlAmt As Integer
         Public Property StateCesRt As Decimal
         Public Property StateCesAmt As Decimal
-        Public Property StateCesNonAdvlAmt As Decimal
-        Public Property OthChrg As Decimal
+        Public Property StateCesNonAdvlAmt As Integer
+        Public Property OthChrg As Integer
         Public Property TotItemVal As Decimal
     End Class
     ''' <summary>
