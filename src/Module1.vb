@@ -21,146 +21,146 @@ Module Module1
             invoiceList.Add(New EInvoiceRoot())
             Dim sqlConn As SqlConnection = New SqlConnection(str(0))
             sqlConn.Open()
-            Dim sqlco As SqlCommand = New SqlCommand("Select *  from TBLSALES  where  INVID = @invid", sqlConn)
-            sqlco.Parameters.AddWithValue("@invid", str(1))
-            Dim myreader As SqlDataReader = sqlco.ExecuteReader
+            Dim invoiceCommand As SqlCommand = New SqlCommand("Select *  from TBLSALES  where  INVID = @invid", sqlConn)
+            invoiceCommand.Parameters.AddWithValue("@invid", str(1))
+            Dim invoiceReader As SqlDataReader = invoiceCommand.ExecuteReader
             ' Each matching sales row overwrites the header fields of invoiceList(0) but appends
             ' its lines again. If no row matches, a document with default values is still written.
-            While myreader.Read
+            While invoiceReader.Read
 
                 invoiceList(0).TranDtls.TaxSch = "GST"
                 invoiceList(0).TranDtls.SupTyp = "B2B"
                 invoiceList(0).TranDtls.IgstOnIntra = "N"
                 invoiceList(0).DocDtls.Typ = "INV"
-                invoiceList(0).DocDtls.No = myreader.Item("INVNO")
+                invoiceList(0).DocDtls.No = invoiceReader.Item("INVNO")
                 ' In a custom format, "/" is the culture's date separator. Where that separator is
                 ' "-", this turns "05-04-2023" into "05/04/2023".
-                invoiceList(0).DocDtls.Dt = Replace(CDate(myreader.Item("INVDATE")).ToString("dd/MM/yyyy"), "-", "/")
-                invoiceList(0).BuyerDtls.Gstin = myreader.Item("PARTYGSTIN")
-                invoiceList(0).BuyerDtls.LglNm = myreader.Item("Party")
+                invoiceList(0).DocDtls.Dt = Replace(CDate(invoiceReader.Item("INVDATE")).ToString("dd/MM/yyyy"), "-", "/")
+                invoiceList(0).BuyerDtls.Gstin = invoiceReader.Item("PARTYGSTIN")
+                invoiceList(0).BuyerDtls.LglNm = invoiceReader.Item("Party")
 
-                ' This needs its own connection because myreader is still open on sqlConn, and a
+                ' This needs its own connection because invoiceReader is still open on sqlConn, and a
                 ' connection holds only one open reader here.
                 Dim companyConn As SqlConnection = New SqlConnection(str(0))
                 companyConn.Open()
-                Dim sqlco1 As SqlCommand = New SqlCommand("Select *  from tblcompanyMaster ", companyConn)
-                Dim myreader1 As SqlDataReader = sqlco1.ExecuteReader
+                Dim companyCommand As SqlCommand = New SqlCommand("Select *  from tblcompanyMaster ", companyConn)
+                Dim companyReader As SqlDataReader = companyCommand.ExecuteReader
                 ' Every company row overwrites the seller fields, so the last row read wins.
-                While myreader1.Read
+                While companyReader.Read
 
-                    invoiceList(0).SellerDtls.Gstin = myreader1.Item("kgst")
-                    invoiceList(0).SellerDtls.LglNm = myreader1.Item("CompanyName")
+                    invoiceList(0).SellerDtls.Gstin = companyReader.Item("kgst")
+                    invoiceList(0).SellerDtls.LglNm = companyReader.Item("CompanyName")
                     ' Line breaks become commas so the address stays on one line: "12 Main
                     ' St\r\nTown" gives "12 Main St,Town".
-                    invoiceList(0).SellerDtls.Addr1 = myreader1.Item("Address").ToString.Replace(vbCrLf, ",").Replace(Environment.NewLine, ",")
-                    invoiceList(0).SellerDtls.Loc = myreader1.Item("City")
+                    invoiceList(0).SellerDtls.Addr1 = companyReader.Item("Address").ToString.Replace(vbCrLf, ",").Replace(Environment.NewLine, ",")
+                    invoiceList(0).SellerDtls.Loc = companyReader.Item("City")
                     ' Val reads leading digits and skips spaces, so "682 001" gives 682001. Text
                     ' with no leading digits gives 0.
-                    invoiceList(0).SellerDtls.Pin = Val(myreader1.Item("PostalCode"))
+                    invoiceList(0).SellerDtls.Pin = Val(companyReader.Item("PostalCode"))
                     ' StateOrProvince must contain " - "; the text after the first one is kept, so
                     ' "Kerala - 32" gives "32". Without the separator, indexing (1) throws.
-                    invoiceList(0).SellerDtls.Stcd = Split(myreader1.Item("StateOrProvince"), " - ")(1)
+                    invoiceList(0).SellerDtls.Stcd = Split(companyReader.Item("StateOrProvince"), " - ")(1)
                     ' A blank phone or email leaves the property Nothing, which serializes as
                     ' null.
-                    If Trim(myreader1.Item("PhoneNumber")) <> "" Then
-                        invoiceList(0).SellerDtls.Ph = myreader1.Item("PhoneNumber")
+                    If Trim(companyReader.Item("PhoneNumber")) <> "" Then
+                        invoiceList(0).SellerDtls.Ph = companyReader.Item("PhoneNumber")
                     End If
-                    If Trim(myreader1.Item("Email_Id")) <> "" Then
-                        invoiceList(0).SellerDtls.Em = myreader1.Item("Email_Id")
+                    If Trim(companyReader.Item("Email_Id")) <> "" Then
+                        invoiceList(0).SellerDtls.Em = companyReader.Item("Email_Id")
                     End If
                 End While
                 companyConn.Close()
 
-                invoiceList(0).BuyerDtls.Pos = myreader.Item("stateid")
+                invoiceList(0).BuyerDtls.Pos = invoiceReader.Item("stateid")
                 'ADDING PARTY DETAILS 
                 Dim ledgerConn As SqlConnection = New SqlConnection(str(0))
                 ledgerConn.Open()
-                Dim sqlco2 As SqlCommand = New SqlCommand("Select *  from tblLedger  where  Lid = @lid", ledgerConn)
-                sqlco2.Parameters.AddWithValue("@lid", myreader.Item("LedgerId"))
-                Dim myreader2 As SqlDataReader = sqlco2.ExecuteReader
-                While myreader2.Read
-                    invoiceList(0).BuyerDtls.Addr1 = Replace(Replace(myreader2.Item("address"), vbCrLf, ","), Environment.NewLine, ",")
-                    invoiceList(0).BuyerDtls.Loc = myreader2.Item("Area")
-                    invoiceList(0).BuyerDtls.Pin = myreader2.Item("Pincode")
+                Dim ledgerCommand As SqlCommand = New SqlCommand("Select *  from tblLedger  where  Lid = @lid", ledgerConn)
+                ledgerCommand.Parameters.AddWithValue("@lid", invoiceReader.Item("LedgerId"))
+                Dim ledgerReader As SqlDataReader = ledgerCommand.ExecuteReader
+                While ledgerReader.Read
+                    invoiceList(0).BuyerDtls.Addr1 = Replace(Replace(ledgerReader.Item("address"), vbCrLf, ","), Environment.NewLine, ",")
+                    invoiceList(0).BuyerDtls.Loc = ledgerReader.Item("Area")
+                    invoiceList(0).BuyerDtls.Pin = ledgerReader.Item("Pincode")
                     Dim SqlConnection2 As SqlConnection = New SqlConnection(str(0))
-                    invoiceList(0).BuyerDtls.Stcd = myreader2.Item("stateid")
-                    invoiceList(0).BuyerDtls.Ph = myreader2.Item("MobileNo")
-                    invoiceList(0).BuyerDtls.Em = myreader2.Item("emailaddress")
+                    invoiceList(0).BuyerDtls.Stcd = ledgerReader.Item("stateid")
+                    invoiceList(0).BuyerDtls.Ph = ledgerReader.Item("MobileNo")
+                    invoiceList(0).BuyerDtls.Em = ledgerReader.Item("emailaddress")
                 End While
                 ledgerConn.Close()
 
                 ' Val returns a Double, which these Decimal properties keep with its fraction, so
                 ' 1234.5 stays 1234.5.
-                invoiceList(0).ValDtls.AssVal = Val(myreader("GrossAmt"))
-                invoiceList(0).ValDtls.IgstVal = Val(myreader("IGSTTotal"))
-                invoiceList(0).ValDtls.CgstVal = Val(myreader("CGSTTotal"))
-                invoiceList(0).ValDtls.SgstVal = Val(myreader("CGSTTotal"))
-                invoiceList(0).ValDtls.CesVal = Val(myreader("Cessontax"))
-                invoiceList(0).ValDtls.StCesVal = Val(myreader("Floodcesstot"))
-                invoiceList(0).ValDtls.Discount = Val(myreader("ItemDiscountTotal"))
+                invoiceList(0).ValDtls.AssVal = Val(invoiceReader("GrossAmt"))
+                invoiceList(0).ValDtls.IgstVal = Val(invoiceReader("IGSTTotal"))
+                invoiceList(0).ValDtls.CgstVal = Val(invoiceReader("CGSTTotal"))
+                invoiceList(0).ValDtls.SgstVal = Val(invoiceReader("CGSTTotal"))
+                invoiceList(0).ValDtls.CesVal = Val(invoiceReader("Cessontax"))
+                invoiceList(0).ValDtls.StCesVal = Val(invoiceReader("Floodcesstot"))
+                invoiceList(0).ValDtls.Discount = Val(invoiceReader("ItemDiscountTotal"))
                 invoiceList(0).ValDtls.OthChrg = 0
-                invoiceList(0).ValDtls.RndOffAmt = Val(myreader("roundoff"))
-                invoiceList(0).ValDtls.TotInvVal = Val(myreader("Billamt"))
+                invoiceList(0).ValDtls.RndOffAmt = Val(invoiceReader("roundoff"))
+                invoiceList(0).ValDtls.TotInvVal = Val(invoiceReader("Billamt"))
 
                 'InvoiceItems
                 Dim SqlConnection1 As SqlConnection = New SqlConnection(str(0))
                 SqlConnection1.Open()
-                ' This uses a separate connection because myreader stays open on sqlConn. Rows
+                ' This uses a separate connection because invoiceReader stays open on sqlConn. Rows
                 ' come in slno order, which becomes the order of the JSON item list.
-                Dim sqlco1x As SqlCommand = New SqlCommand("Select *  from tblsalesitem , tblitemmaster   where tblitemmaster.Itemid = tblsalesitem.Itemid  and   invid = @invid order by slno ", SqlConnection1)
-                sqlco1x.Parameters.AddWithValue("@invid", myreader.Item("Invid"))
-                Dim myreader1x As SqlDataReader = sqlco1x.ExecuteReader
-                While myreader1x.Read
-                    If myreader1x.Item("ItemName") <> "" Then
-                        itemEntry.SlNo = myreader1x.Item("Slno")
-                        itemEntry.PrdDesc = myreader1x.Item("ItemName")
+                Dim itemCommand As SqlCommand = New SqlCommand("Select *  from tblsalesitem , tblitemmaster   where tblitemmaster.Itemid = tblsalesitem.Itemid  and   invid = @invid order by slno ", SqlConnection1)
+                itemCommand.Parameters.AddWithValue("@invid", invoiceReader.Item("Invid"))
+                Dim itemReader As SqlDataReader = itemCommand.ExecuteReader
+                While itemReader.Read
+                    If itemReader.Item("ItemName") <> "" Then
+                        itemEntry.SlNo = itemReader.Item("Slno")
+                        itemEntry.PrdDesc = itemReader.Item("ItemName")
                         itemEntry.IsServc = "N"
-                        ' This is a third connection, since myreader1x is still open on
+                        ' This is a third connection, since itemReader is still open on
                         ' SqlConnection1.
                         Dim SqlConnection0 As SqlConnection = New SqlConnection(str(0))
                         SqlConnection0.Open()
-                        Dim sqlco0 As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where    hsnid = @hsnid", SqlConnection0)
-                        sqlco0.Parameters.AddWithValue("@hsnid", myreader1x.Item("hsnid"))
-                        Dim myreader0 As SqlDataReader = sqlco0.ExecuteReader
+                        Dim hsnCommand As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where    hsnid = @hsnid", SqlConnection0)
+                        hsnCommand.Parameters.AddWithValue("@hsnid", itemReader.Item("hsnid"))
+                        Dim hsnReader As SqlDataReader = hsnCommand.ExecuteReader
                         ' If no HSN row matches, HsnCd stays Nothing. If several match, the last
                         ' one wins.
-                        While myreader0.Read
-                            itemEntry.HsnCd = myreader0.Item("hsncode")
+                        While hsnReader.Read
+                            itemEntry.HsnCd = hsnReader.Item("hsncode")
                         End While
                         SqlConnection0.Close()
-                        itemEntry.Qty = Val(myreader1x.Item("QTY"))
+                        itemEntry.Qty = Val(itemReader.Item("QTY"))
                         ' The part before the first "-" is kept, so "NOS-Numbers" gives "NOS".
-                        If myreader1x.Item("unit").ToString.Contains("-") Then
-                            itemEntry.Unit = Mid(myreader1x.Item("unit"), 1, InStr(myreader1x.Item("unit"), "-") - 1)
+                        If itemReader.Item("unit").ToString.Contains("-") Then
+                            itemEntry.Unit = Mid(itemReader.Item("unit"), 1, InStr(itemReader.Item("unit"), "-") - 1)
                         Else
-                            itemEntry.Unit = myreader1x.Item("unit")
+                            itemEntry.Unit = itemReader.Item("unit")
                         End If
 
-                        itemEntry.UnitPrice = Val(myreader1x.Item("rate"))
+                        itemEntry.UnitPrice = Val(itemReader.Item("rate"))
                         ' For rate-inclusive lines, the total is rebuilt as taxable plus discount,
                         ' so 900 + 100 gives 1000.
-                        If Val(myreader1x.Item("Rateinclusive")) = 1 Then
-                            itemEntry.TotAmt = Val(myreader1x.Item("ItaxableAmount")) + Val(myreader1x.Item("IrateDiscount"))
+                        If Val(itemReader.Item("Rateinclusive")) = 1 Then
+                            itemEntry.TotAmt = Val(itemReader.Item("ItaxableAmount")) + Val(itemReader.Item("IrateDiscount"))
                         Else
-                            itemEntry.TotAmt = Val(myreader1x.Item("Amount"))
+                            itemEntry.TotAmt = Val(itemReader.Item("Amount"))
                         End If
-                        itemEntry.Discount = Val(myreader1x.Item("IrateDiscount"))
+                        itemEntry.Discount = Val(itemReader.Item("IrateDiscount"))
                         itemEntry.PreTaxVal = 0
-                        itemEntry.AssAmt = Val(myreader1x.Item("ItaxableAmount"))
-                        itemEntry.GstRt = Val(myreader1x.Item("Taxper"))
-                        itemEntry.IgstAmt = Val(myreader1x.Item("IGSTTAXAMT"))
-                        itemEntry.CgstAmt = Val(myreader1x.Item("CGSTTAXAMT"))
-                        itemEntry.SgstAmt = Val(myreader1x.Item("SGSTTAXAMT"))
+                        itemEntry.AssAmt = Val(itemReader.Item("ItaxableAmount"))
+                        itemEntry.GstRt = Val(itemReader.Item("Taxper"))
+                        itemEntry.IgstAmt = Val(itemReader.Item("IGSTTAXAMT"))
+                        itemEntry.CgstAmt = Val(itemReader.Item("CGSTTAXAMT"))
+                        itemEntry.SgstAmt = Val(itemReader.Item("SGSTTAXAMT"))
 
 
-                        itemEntry.CesRt = Val(myreader1x.Item("IcessPer"))
-                        itemEntry.CesAmt = Val(myreader1x.Item("Icessontax"))
+                        itemEntry.CesRt = Val(itemReader.Item("IcessPer"))
+                        itemEntry.CesAmt = Val(itemReader.Item("Icessontax"))
                         itemEntry.CesNonAdvlAmt = 0
-                        itemEntry.StateCesRt = Val(myreader1x.Item("IfloodcessPer"))
-                        itemEntry.StateCesAmt = Val(myreader1x.Item("IfloodcessAmt"))
+                        itemEntry.StateCesRt = Val(itemReader.Item("IfloodcessPer"))
+                        itemEntry.StateCesAmt = Val(itemReader.Item("IfloodcessAmt"))
                         itemEntry.StateCesNonAdvlAmt = 0
                         itemEntry.OthChrg = 0
-                        itemEntry.TotItemVal = Val(myreader1x.Item("InetAmount"))
+                        itemEntry.TotItemVal = Val(itemReader.Item("InetAmount"))
                         ' A new ItemList is created after each Add. Reusing one instance would
                         ' make every entry point to the last line's values.
                         invoiceList(0).ItemList.Add(itemEntry)
