@@ -103,11 +103,11 @@ Module Module1
                 invoiceList(0).ValDtls.TotInvVal = Val(invoiceReader("Billamt"))
 
                 'InvoiceItems
-                Dim SqlConnection1 As SqlConnection = New SqlConnection(str(0))
-                SqlConnection1.Open()
+                Dim itemConn As SqlConnection = New SqlConnection(str(0))
+                itemConn.Open()
                 ' This uses a separate connection because invoiceReader stays open on sqlConn. Rows
                 ' come in slno order, which becomes the order of the JSON item list.
-                Dim itemCommand As SqlCommand = New SqlCommand("Select *  from tblsalesitem , tblitemmaster   where tblitemmaster.Itemid = tblsalesitem.Itemid  and   invid = @invid order by slno ", SqlConnection1)
+                Dim itemCommand As SqlCommand = New SqlCommand("Select *  from tblsalesitem , tblitemmaster   where tblitemmaster.Itemid = tblsalesitem.Itemid  and   invid = @invid order by slno ", itemConn)
                 itemCommand.Parameters.AddWithValue("@invid", invoiceReader.Item("Invid"))
                 Dim itemReader As SqlDataReader = itemCommand.ExecuteReader
                 While itemReader.Read
@@ -116,10 +116,10 @@ Module Module1
                         itemEntry.PrdDesc = itemReader.Item("ItemName")
                         itemEntry.IsServc = "N"
                         ' This is a third connection, since itemReader is still open on
-                        ' SqlConnection1.
-                        Dim SqlConnection0 As SqlConnection = New SqlConnection(str(0))
-                        SqlConnection0.Open()
-                        Dim hsnCommand As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where    hsnid = @hsnid", SqlConnection0)
+                        ' itemConn.
+                        Dim hsnConn As SqlConnection = New SqlConnection(str(0))
+                        hsnConn.Open()
+                        Dim hsnCommand As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where    hsnid = @hsnid", hsnConn)
                         hsnCommand.Parameters.AddWithValue("@hsnid", itemReader.Item("hsnid"))
                         Dim hsnReader As SqlDataReader = hsnCommand.ExecuteReader
                         ' If no HSN row matches, HsnCd stays Nothing. If several match, the last
@@ -127,7 +127,7 @@ Module Module1
                         While hsnReader.Read
                             itemEntry.HsnCd = hsnReader.Item("hsncode")
                         End While
-                        SqlConnection0.Close()
+                        hsnConn.Close()
                         itemEntry.Qty = Val(itemReader.Item("QTY"))
                         ' The part before the first "-" is kept, so "NOS-Numbers" gives "NOS".
                         If itemReader.Item("unit").ToString.Contains("-") Then
@@ -167,7 +167,7 @@ Module Module1
                         itemEntry = New ItemList
                     End If
                 End While
-                SqlConnection1.Close()
+                itemConn.Close()
             End While
             sqlConn.Close()
 
