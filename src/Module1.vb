@@ -7,8 +7,7 @@ Module Module1
             ' The command line carries the arguments joined by "!", with "~" standing for a space.
             ' Element 0 is the connection string and element 1 is the invoice id. Without a "!",
             ' reading element 1 throws and the outer handler shows the message.
-            Dim aa As String = Command.ToString
-            Dim str() As String = Split(aa.Replace("~", " "), "!")
+            Dim arguments() As String = Split(Command().Replace("~", " "), "!")
 
             Dim invoiceList As List(Of EInvoiceRoot) = New List(Of EInvoiceRoot)
             Dim eInvoice As EInvoiceRoot = New EInvoiceRoot()
@@ -19,10 +18,10 @@ Module Module1
             Dim valDetails As ValDtls = New ValDtls()
             Dim itemEntry As ItemList = New ItemList()
             invoiceList.Add(New EInvoiceRoot())
-            Dim sqlConn As SqlConnection = New SqlConnection(str(0))
+            Dim sqlConn As SqlConnection = New SqlConnection(arguments(0))
             sqlConn.Open()
             Dim invoiceCommand As SqlCommand = New SqlCommand("Select *  from TBLSALES  where  INVID = @invid", sqlConn)
-            invoiceCommand.Parameters.AddWithValue("@invid", str(1))
+            invoiceCommand.Parameters.AddWithValue("@invid", arguments(1))
             Dim invoiceReader As SqlDataReader = invoiceCommand.ExecuteReader
             ' Each matching sales row overwrites the header fields of invoiceList(0) but appends
             ' its lines again. If no row matches, a document with default values is still written.
@@ -41,7 +40,7 @@ Module Module1
 
                 ' This needs its own connection because invoiceReader is still open on sqlConn, and a
                 ' connection holds only one open reader here.
-                Dim companyConn As SqlConnection = New SqlConnection(str(0))
+                Dim companyConn As SqlConnection = New SqlConnection(arguments(0))
                 companyConn.Open()
                 Dim companyCommand As SqlCommand = New SqlCommand("Select *  from tblcompanyMaster ", companyConn)
                 Dim companyReader As SqlDataReader = companyCommand.ExecuteReader
@@ -73,7 +72,7 @@ Module Module1
 
                 invoiceList(0).BuyerDtls.Pos = invoiceReader.Item("stateid")
                 'ADDING PARTY DETAILS 
-                Dim ledgerConn As SqlConnection = New SqlConnection(str(0))
+                Dim ledgerConn As SqlConnection = New SqlConnection(arguments(0))
                 ledgerConn.Open()
                 Dim ledgerCommand As SqlCommand = New SqlCommand("Select *  from tblLedger  where  Lid = @lid", ledgerConn)
                 ledgerCommand.Parameters.AddWithValue("@lid", invoiceReader.Item("LedgerId"))
@@ -82,7 +81,7 @@ Module Module1
                     invoiceList(0).BuyerDtls.Addr1 = Replace(Replace(ledgerReader.Item("address"), vbCrLf, ","), Environment.NewLine, ",")
                     invoiceList(0).BuyerDtls.Loc = ledgerReader.Item("Area")
                     invoiceList(0).BuyerDtls.Pin = ledgerReader.Item("Pincode")
-                    Dim SqlConnection2 As SqlConnection = New SqlConnection(str(0))
+                    Dim SqlConnection2 As SqlConnection = New SqlConnection(arguments(0))
                     invoiceList(0).BuyerDtls.Stcd = ledgerReader.Item("stateid")
                     invoiceList(0).BuyerDtls.Ph = ledgerReader.Item("MobileNo")
                     invoiceList(0).BuyerDtls.Em = ledgerReader.Item("emailaddress")
@@ -103,7 +102,7 @@ Module Module1
                 invoiceList(0).ValDtls.TotInvVal = Val(invoiceReader("Billamt"))
 
                 'InvoiceItems
-                Dim itemConn As SqlConnection = New SqlConnection(str(0))
+                Dim itemConn As SqlConnection = New SqlConnection(arguments(0))
                 itemConn.Open()
                 ' This uses a separate connection because invoiceReader stays open on sqlConn. Rows
                 ' come in slno order, which becomes the order of the JSON item list.
@@ -117,7 +116,7 @@ Module Module1
                         itemEntry.IsServc = "N"
                         ' This is a third connection, since itemReader is still open on
                         ' itemConn.
-                        Dim hsnConn As SqlConnection = New SqlConnection(str(0))
+                        Dim hsnConn As SqlConnection = New SqlConnection(arguments(0))
                         hsnConn.Open()
                         Dim hsnCommand As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where    hsnid = @hsnid", hsnConn)
                         hsnCommand.Parameters.AddWithValue("@hsnid", itemReader.Item("hsnid"))
