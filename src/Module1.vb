@@ -81,7 +81,6 @@ Module Module1
                     invoiceList(0).BuyerDtls.Addr1 = Replace(Replace(ledgerReader.Item("address"), vbCrLf, ","), Environment.NewLine, ",")
                     invoiceList(0).BuyerDtls.Loc = ledgerReader.Item("Area")
                     invoiceList(0).BuyerDtls.Pin = ledgerReader.Item("Pincode")
-                    Dim SqlConnection2 As SqlConnection = New SqlConnection(arguments(0))
                     invoiceList(0).BuyerDtls.Stcd = ledgerReader.Item("stateid")
                     invoiceList(0).BuyerDtls.Ph = ledgerReader.Item("MobileNo")
                     invoiceList(0).BuyerDtls.Em = ledgerReader.Item("emailaddress")
